@@ -253,6 +253,8 @@ Partial Public Class FxMdacPlugIn
                                 End If
                             End If
                         End If
+                        ' Resetting oCondition lets the following items be checked.
+                        oCondition = Nothing
                     End If
                 End If
             End If
