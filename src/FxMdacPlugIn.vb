@@ -265,10 +265,11 @@ Partial Public Class FxMdacPlugIn
     Private Function GetRegLangId() As Integer
         Dim scmbkey As String = "Software\\JalroNo\\FxMdacPlugin"
         GetRegLangId = 0
-        Dim rk As RegistryKey = Registry.LocalMachine.OpenSubKey(scmbkey, True)
+        Dim rk As RegistryKey = Registry.LocalMachine.OpenSubKey(scmbkey, False)
         ' A missing LangID value falls back to "0"; a non-numeric value makes Convert.ToInt32
         ' throw.
         GetRegLangId = Convert.ToInt32(rk.GetValue("LangID", "0"))
+        rk.Close()
     End Function
 
     '
