@@ -17,8 +17,8 @@ Public Class IniFile
     ''' write and read.
     ''' </summary>
     ' LPStr hands Nothing on as a null pointer, which the call reads as a deletion.
-    Private Declare Ansi Function WritePrivateProfileString Lib "kernel32 " (<MarshalAs(UnmanagedType.LPStr)> ByVal section As String, <MarshalAs(UnmanagedType.LPStr)> ByVal key As String, <MarshalAs(UnmanagedType.LPStr)> ByVal val As String, <MarshalAs(UnmanagedType.LPStr)> ByVal filePath As String) As Long
-    Private Declare Ansi Function GetPrivateProfileString Lib "kernel32 " (ByVal section As String, ByVal key As String, ByVal def As String, ByVal retVal As StringBuilder, ByVal size As Integer, ByVal filePath As String) As Integer
+    Private Declare Ansi Function WritePrivateProfileString Lib "kernel32" (<MarshalAs(UnmanagedType.LPStr)> ByVal section As String, <MarshalAs(UnmanagedType.LPStr)> ByVal key As String, <MarshalAs(UnmanagedType.LPStr)> ByVal val As String, <MarshalAs(UnmanagedType.LPStr)> ByVal filePath As String) As Long
+    Private Declare Ansi Function GetPrivateProfileString Lib "kernel32" (ByVal section As String, ByVal key As String, ByVal def As String, ByVal retVal As StringBuilder, ByVal size As Integer, ByVal filePath As String) As Integer
     'Funzione banale che ti permette di settare la variables path che riceviamo come parametro
 
     Public Sub New(ByVal INIPath As String)

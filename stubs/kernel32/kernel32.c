@@ -1,4 +1,4 @@
-/* Stand-in for the Win32 library "kernel32 ", which is not on this OS: the two private profile
+/* Stand-in for the Win32 library "kernel32", which is not on this OS: the two private profile
    functions that Ini.IniFile calls, doing the real work on the named INI file. Lines are KEY=VALUE
    under [SECTION]; names match ignoring case. FxMdacPlugIn.dll.config maps the library name here. */
 #define _GNU_SOURCE
