@@ -183,8 +183,8 @@ Partial Public Class FxMdacPlugIn
         ' The cast throws if the site is missing or not an IVsdDeployable; Build's Catch reports
         ' it.
         Dim deployable As IVsdDeployable = DirectCast(m_plugInSite, IVsdDeployable)
-        Dim oField As Object = deployable.PlugIns.Item("MsiBootstrapper")
-        Dim msiBootstrapper As IVsdMsiBootstrapperPlugIn = DirectCast(oField, IVsdMsiBootstrapperPlugIn)
+        Dim oPlugIn As Object = deployable.PlugIns.Item("MsiBootstrapper")
+        Dim msiBootstrapper As IVsdMsiBootstrapperPlugIn = DirectCast(oPlugIn, IVsdMsiBootstrapperPlugIn)
         ' Returns True only when the bootstrapper is Mandatory. Any other setting returns False,
         ' and Build then copies and writes nothing.
         If (msiBootstrapper.IncludeBootstrapper = vsdBootStrapperType.vsdBootStrapperMandatory) Then
@@ -201,12 +201,12 @@ Partial Public Class FxMdacPlugIn
     Private Function HasFxDependency() As Boolean
         HasFxDependency = False
         Dim deployable As IVsdDeployable = DirectCast(m_plugInSite, IVsdDeployable)
-        Dim oField As Object = deployable.PlugIns.Item("LaunchCondition")
-        Dim m_launchconditions As IVsdLaunchConditionPlugIn = DirectCast(oField, IVsdLaunchConditionPlugIn)
+        Dim oPlugIn As Object = deployable.PlugIns.Item("LaunchCondition")
+        Dim launchConditions As IVsdLaunchConditionPlugIn = DirectCast(oPlugIn, IVsdLaunchConditionPlugIn)
         ' The launchconditions plug-in has a collection which
         '       contains the actual launch conditions.
         Dim oEnum As System.Collections.IEnumerator = _
-            m_launchconditions.Items.GetEnumerator()
+            launchConditions.Items.GetEnumerator()
         Dim oCondition As IVsdFXLaunchCondition = Nothing
         ' The result is True if any launch condition implements IVsdFXLaunchCondition; enumeration
         ' still runs to the end.
@@ -228,12 +228,12 @@ Partial Public Class FxMdacPlugIn
     Private Function HasMdacDependency() As Boolean
         HasMdacDependency = False
         Dim deployable As IVsdDeployable = DirectCast(m_plugInSite, IVsdDeployable)
-        Dim oField As Object = deployable.PlugIns.Item("LaunchCondition")
-        Dim m_launchconditions As IVsdLaunchConditionPlugIn = DirectCast(oField, IVsdLaunchConditionPlugIn)
+        Dim oPlugIn As Object = deployable.PlugIns.Item("LaunchCondition")
+        Dim launchConditions As IVsdLaunchConditionPlugIn = DirectCast(oPlugIn, IVsdLaunchConditionPlugIn)
         ' The launchconditions plug-in has a collection which
         '       contains the actual launch conditions.
         Dim oEnum As System.Collections.IEnumerator = _
-            m_launchconditions.Items.GetEnumerator()
+            launchConditions.Items.GetEnumerator()
         Dim oCondition As IVsdLaunchCondition = Nothing
         Dim sCondition As String
         While (oEnum.MoveNext())
@@ -263,9 +263,9 @@ Partial Public Class FxMdacPlugIn
 
     ' Get Language ID from the registry
     Private Function GetRegLangId() As Integer
-        Dim scmbkey As String = "Software\\JalroNo\\FxMdacPlugin"
+        Dim sRegKey As String = "Software\\JalroNo\\FxMdacPlugin"
         GetRegLangId = 0
-        Dim rk As RegistryKey = Registry.LocalMachine.OpenSubKey(scmbkey, False)
+        Dim rk As RegistryKey = Registry.LocalMachine.OpenSubKey(sRegKey, False)
         ' A missing LangID value falls back to "0"; a non-numeric value makes Convert.ToInt32
         ' throw.
         GetRegLangId = Convert.ToInt32(rk.GetValue("LangID", "0"))
@@ -282,17 +282,17 @@ Partial Public Class FxMdacPlugIn
             Dim bHasFxDependency As Boolean = False
             Dim bInstallAttempted As Boolean = False
             Dim bHasMdacDependency As Boolean = False
-            Dim iMSILangId, iRegLanId As Integer
-            iRegLanId = GetRegLangId()
+            Dim iMSILangId, iRegLangId As Integer
+            iRegLangId = GetRegLangId()
             ' Chinese IDs keep their full culture. Both share the two-letter name "zh", so
             ' reducing them would lose traditional versus simplified.
-            If iRegLanId = LANG_TRADITIONAL_CHINESE _
-                    Or iRegLanId = LANG_SIMPLIFIED_CHINESE Then
+            If iRegLangId = LANG_TRADITIONAL_CHINESE _
+                    Or iRegLangId = LANG_SIMPLIFIED_CHINESE Then
                 Thread.CurrentThread.CurrentUICulture = _
-                    New System.Globalization.CultureInfo(iRegLanId, True)
+                    New System.Globalization.CultureInfo(iRegLangId, True)
             Else
                 Dim culture As System.Globalization.CultureInfo = _
-                    New System.Globalization.CultureInfo(iRegLanId, True)
+                    New System.Globalization.CultureInfo(iRegLangId, True)
                 ' Other IDs are reduced to the neutral language, e.g. 1033 gives "en", so
                 ' resources are looked up by language only.
                 Dim cultureAbriviation As String = culture.TwoLetterISOLanguageName
@@ -304,7 +304,7 @@ Partial Public Class FxMdacPlugIn
             ' files, e.g. 1033 gives a path ending in "1033\". ConfigureBootstrapper builds the
             ' same path and the two must stay in step.
             Dim sBootstrapFilesPath As String = Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) _
-                                                & PLUGIN_FOLDER & CStr(iRegLanId) & "\"
+                                                & PLUGIN_FOLDER & CStr(iRegLangId) & "\"
             m_rm = _
             System.Resources.ResourceManager.CreateFileBasedResourceManager _
             ("FxMdacPlugin", sBootstrapFilesPath, Nothing)
@@ -328,27 +328,27 @@ Partial Public Class FxMdacPlugIn
                 End If
                 If (bInstallAttempted) Then
                     ' A mismatch between the MSI language and the registry language is only a
-                    ' low-priority entry. ThrowCustomException does not throw, so files are still
+                    ' low-priority entry. ReportBuildError only reports it, so files are still
                     ' configured for the registry language.
-                    If iMSILangId <> iRegLanId Then
+                    If iMSILangId <> iRegLangId Then
                         Dim sError As String = m_rm.GetString(LANGUAGEID_NOT_SUPPORTED)
                         sError = sError.Replace("%1", iMSILangId.ToString)
                         m_iLastError = GENERAL_FAILURE
-                        ThrowCustomException(sError, VSTASKPRIORITY.TP_LOW)
+                        ReportBuildError(sError, VSTASKPRIORITY.TP_LOW)
                     End If
                 End If
-                ConfigureBootstrapper(iRegLanId, bBootstrapFramework, bHasMdacDependency, MsiBuildManager)
+                ConfigureBootstrapper(iRegLangId, bBootstrapFramework, bHasMdacDependency, MsiBuildManager)
             End If
         Catch e As Exception
             ' Every failure ends here as one high-priority build error, including a missing file
             ' from CopyFile or an INI error.
             Dim sError As String = m_sPrefix & e.Message()
-            ThrowCustomException(sError, VSTASKPRIORITY.TP_HIGH)
+            ReportBuildError(sError, VSTASKPRIORITY.TP_HIGH)
         End Try
     End Sub
     'Reports the error to the project through the plug-in site, so it shows
     'up as a build error entry for the plug-in.
-    Private Sub ThrowCustomException(ByVal sLocalizedErrMsg As String, _
+    Private Sub ReportBuildError(ByVal sLocalizedErrMsg As String, _
                                         ByVal oPriority As VSTASKPRIORITY)
 
         Dim bCancel As Boolean = False
@@ -456,20 +456,20 @@ Partial Public Class FxMdacPlugIn
             Dim oIniFile As Ini.IniFile = New Ini.IniFile(sIniPath)
 
             'Get the MSI file name from the build output file name
-            Dim sTemp As String
-            sTemp = MsiBuildManager.OutputFilename
+            Dim sMsiFileName As String
+            sMsiFileName = MsiBuildManager.OutputFilename
             ' Keeps only the file name, e.g. "C:\out\Setup.msi" gives "Setup.msi", the installer
             ' that sits beside Settings.ini.
-            sTemp = sTemp.Substring(sTemp.LastIndexOf("\") + 1)
-            oIniFile.IniWriteValue(BOOTSTRAP_SECTION, MSI_PATH, sTemp)
+            sMsiFileName = sMsiFileName.Substring(sMsiFileName.LastIndexOf("\") + 1)
+            oIniFile.IniWriteValue(BOOTSTRAP_SECTION, MSI_PATH, sMsiFileName)
 
             'Save the product name if there is any to be had.
             'Find product name
             Dim sProductName As String
             Try
                 Dim deployable As IVsdDeployable = DirectCast(m_plugInSite, IVsdDeployable)
-                Dim oField As Object = deployable.PlugIns.Item("Product")
-                Dim product As IVsdProductPlugIn = DirectCast(oField, IVsdProductPlugIn)
+                Dim oPlugIn As Object = deployable.PlugIns.Item("Product")
+                Dim product As IVsdProductPlugIn = DirectCast(oPlugIn, IVsdProductPlugIn)
                 sProductName = product.ProductName()
             Catch ex As Exception
             End Try
@@ -491,11 +491,11 @@ Partial Public Class FxMdacPlugIn
                 '   bootstrapper to include, so we read it from the
                 '   registry here.
                 '--
-                Dim regiLangid As Integer = GetRegLangId()
-                oIniFile.IniWriteValue(BOOTSTRAP_SECTION, LANGUAGE_ID, regiLangid.ToString())
+                Dim iRegLangId As Integer = GetRegLangId()
+                oIniFile.IniWriteValue(BOOTSTRAP_SECTION, LANGUAGE_ID, iRegLangId.ToString())
 
                 ' For English, no language pack keys are written at all, not even "false".
-                If regiLangid <> LANG_ENGLISH Then
+                If iRegLangId <> LANG_ENGLISH Then
                     oIniFile.IniWriteValue(BOOTSTRAP_SECTION, BOOTSTRAP_LANGPACK, "true")
                     oIniFile.IniWriteValue(BOOTSTRAP_SECTION, LANGPACK_INSTALLER_PATH, "")
                 End If

@@ -50,36 +50,36 @@ Public Class PlugInCollectionManager
     ' Returns the key for the specified object.
     Public Overridable Function GetKeyofObject(ByVal obj As Object) As String Implements IVsdCollectionManager.GetKeyofObject
         Dim c As VsdManagedCollection
-        Dim moField As IVsdManagedObject
+        Dim managedObject As IVsdManagedObject
         Dim sKey As String
 
         ' CType throws InvalidCastException when obj does not implement IVsdManagedObject; the
         ' same holds in AddObject and RemoveObject.
-        moField = CType(obj, IVsdManagedObject)
+        managedObject = CType(obj, IVsdManagedObject)
         ' The key is read back from the object itself; the collection returned in c is not used.
-        moField.GetCollection(c, sKey)
+        managedObject.GetCollection(c, sKey)
 
         GetKeyofObject = sKey
     End Function
 
     ' Adds the specified object with the specified key to the collection.
     Public Overridable Sub AddObject(ByVal Key As String, ByVal obj As Object) Implements IVsdCollectionManager.AddObject
-        Dim moField As IVsdManagedObject
+        Dim managedObject As IVsdManagedObject
 
-        moField = CType(obj, IVsdManagedObject)
+        managedObject = CType(obj, IVsdManagedObject)
         ' The collection and key are handed to the object, which is where GetKeyofObject later
         ' reads the key from.
-        moField.SetCollection(m_collection, Key)
+        managedObject.SetCollection(m_collection, Key)
     End Sub
 
     ' Removes the specified object from the collection.
     Public Overridable Sub RemoveObject(ByVal obj As Object) Implements IVsdCollectionManager.RemoveObject
-        Dim moField As IVsdManagedObject
+        Dim managedObject As IVsdManagedObject
 
         ' Only the object's side is cleared; m_collection itself is not touched here.
-        moField = CType(obj, IVsdManagedObject)
+        managedObject = CType(obj, IVsdManagedObject)
         'Clear the collection reference in the object.
-        moField.ClearCollection()
+        managedObject.ClearCollection()
     End Sub
 
 End Class
