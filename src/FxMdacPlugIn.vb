@@ -241,7 +241,7 @@ Partial Public Class FxMdacPlugIn
                 If TypeOf oEnum.Current Is IVsdLaunchCondition Then
                     oCondition = DirectCast(oEnum.Current, IVsdLaunchCondition)
                     If Not oCondition Is Nothing Then
-                        sCondition = Convert.ToString(oCondition.Condition)
+                        sCondition = oCondition.Condition
                         If Not sCondition = "" Then
                             ' A condition counts as MDAC when its first 10 characters equal
                             ' MDACSEARCH, ignoring case; empty conditions and those under 10
@@ -353,12 +353,10 @@ Partial Public Class FxMdacPlugIn
 
         Dim bCancel As Boolean = False
         Dim iLine As Integer = -1
-        Dim iError As Integer = GENERAL_FAILURE
+        ' The reported code is whatever m_iLastError holds, so callers set it first.
+        Dim iError As Integer = m_iLastError
         Dim iColumn As Integer = 1
 
-        ' The reported code is whatever m_iLastError holds, so callers set it first; the
-        ' GENERAL_FAILURE default above is always overwritten.
-        iError = m_iLastError
         '
         ' This is how the plug-in fires any error back to the project.
         ' Setting bCancel to True will halt the compilation process, by default,

@@ -41,7 +41,7 @@ Public Class IniFile
 
         ' A missing section or key yields the default "", so an empty result does not tell absent
         ' from empty.
-        Dim i As Integer = GetPrivateProfileString(Section, Key, "", temp, 255, path)
+        GetPrivateProfileString(Section, Key, "", temp, 255, path)
 
         Return temp.ToString()
 
